@@ -182,7 +182,7 @@ Namespace Licensing
                     '================================================================
                     ' Machine Lock License type. 
                     '================================================================
-                    Case LicensedUnder.Qdoc_Machine
+                    Case LicenseType.MACHINE
                         '================================================================
                         ' Terminal Servers, Citrix, Go-Global, and even to an extent - 
                         ' Thin-Clients, complicate machine licenses. Hence a machine 
@@ -218,7 +218,7 @@ Namespace Licensing
                             End If
                         End If
 
-                    Case LicensedUnder.Page_User
+                    Case LicenseType.USER
                         ' Too many active users refuses everyone, active users included. Equal
                         ' counts pass. For example, 10 active users with LicenseAmount 10 passes,
                         ' but 11 fails.
@@ -242,7 +242,7 @@ Namespace Licensing
 
                     ' Site licenses have no count check at acquire time. Only the current user's
                     ' active flag matters.
-                    Case LicensedUnder.Site_License
+                    Case LicenseType.USER_NO_DUPS
                         If String.IsNullOrEmpty(mAppUserID) Then
                             licinfo.IsRegistered = False
                             licinfo.LicError = New Exception _
@@ -255,7 +255,7 @@ Namespace Licensing
                                 ("Current User is inactive.")
                         End If
 
-                    Case LicensedUnder.Floating
+                    Case LicenseType.CONCURR_SEMAPHORES
                         If IsFloatLicenseAvailable(reginfo) Then
                             ' The handle is the opened LFile. It must be passed back to
                             ' ReleaseLicense to free the slot.
@@ -267,7 +267,7 @@ Namespace Licensing
                             licinfo.IsRegistered = False
                         End If
 
-                    Case LicensedUnder.IXVIZO_Floating
+                    Case LicenseType.CONCURR_DATABASE
                         '================================================================
                         ' This is a usage based License type.
                         ' If the license count has been exhausted and an attempt 
@@ -341,7 +341,7 @@ Namespace Licensing
             ' released here; handles of other types are left as they are.
             Dim reginfo As DBRegistrationInfo = GetRegistrationInfo()
             Select Case reginfo.LicenseType
-                Case LicensedUnder.Floating
+                Case LicenseType.CONCURR_SEMAPHORES
                     ReleaseFloatLicense(handle)
 
             End Select
@@ -391,7 +391,7 @@ Namespace Licensing
         ByVal regnumber As Integer, _
         ByVal versionnumber As Integer) As Integer
 
-            ' TCSeed must be set before TCode. Register expects the result to be a LicensedUnder
+            ' TCSeed must be set before TCode. Register expects the result to be a LicenseType
             ' value, with 0 for a code that does not decode.
             Dim km As New SKCLNET.LFile()
             km.TCSeed = versionnumber
@@ -489,7 +489,7 @@ Namespace Licensing
             Dim licinfo As New LicenseInfo
             Dim regSuccess As Boolean = False
 
-            ' The decoded value selects the branch below: a LicensedUnder value for a valid code,
+            ' The decoded value selects the branch below: a LicenseType value for a valid code,
             ' 0 for an invalid one.
             success = DecodeUnlockCode1 _
                 (regkey1, regkey2, codenumber, regnumber, versionnumber)
@@ -498,11 +498,11 @@ Namespace Licensing
             LicAmount = DecodeUnlockCode2(regkey2)
 
             Select Case success
-                Case LicensedUnder.Qdoc_Machine, _
-                    LicensedUnder.Page_User, _
-                    LicensedUnder.Site_License, _
-                    LicensedUnder.Floating, _
-                    LicensedUnder.IXVIZO_Floating
+                Case LicenseType.MACHINE, _
+                    LicenseType.USER, _
+                    LicenseType.USER_NO_DUPS, _
+                    LicenseType.CONCURR_SEMAPHORES, _
+                    LicenseType.CONCURR_DATABASE
 
                     regSuccess = True
                     '============================================
@@ -510,7 +510,7 @@ Namespace Licensing
                     ' If it is, check if the lic file has been
                     ' setup at the server end
                     '============================================
-                    If success = LicensedUnder.Floating Then
+                    If success = LicenseType.CONCURR_SEMAPHORES Then
                         ' Floating registration needs the shared storage directory first, because
                         ' the license file is written there after the settings are saved.
                         Dim semPath As String = GetSemaphorePath()
@@ -526,8 +526,8 @@ Namespace Licensing
                     ' registered before proceeding with 
                     ' registering an active user license
                     '============================================
-                    If success = LicensedUnder.Page_User Or _
-                        success = LicensedUnder.Site_License Then
+                    If success = LicenseType.USER Or _
+                        success = LicenseType.USER_NO_DUPS Then
 
                         ' Uses the amount being registered, not the stored one. For example, 12
                         ' active users with a code for 10 fails.
@@ -552,7 +552,7 @@ Namespace Licensing
                         ' Saving also deletes every Computers row for this application, so each
                         ' machine registers again against the new amount.
                         If SaveRegistrationInfo(reginfo) Then
-                            If success = LicensedUnder.Floating Then
+                            If success = LicenseType.CONCURR_SEMAPHORES Then
                                 ' The file's user count must equal LicAmount, or
                                 ' IsFloatLicenseAvailable refuses every request.
                                 CreateLicFile(GetSemaphorePath() & "\" & mLicName, LicAmount)
@@ -566,7 +566,7 @@ Namespace Licensing
 
                 ' The restore is reported through LicError with IsRegistered False, so the caller
                 ' shows the message instead of treating it as a registration.
-                Case LicensedUnder.RestoreTrialPeriod
+                Case LicenseType.RESTORE_TRIAL
                     RestoreTrialUse()
                     licinfo.IsRegistered = False
                     licinfo.LicType = success
@@ -574,7 +574,7 @@ Namespace Licensing
                         New Exception("Trial period restored for 20 Uses.")
 
                 ' Decodes but is not saved. IsRegistered stays False and no error is set.
-                Case LicensedUnder.SqlDatabase
+                Case LicenseType.PASSWORD_RETRIEVAL
                     licinfo.IsRegistered = False
                     licinfo.LicType = success
                 Case Else
@@ -602,16 +602,16 @@ Namespace Licensing
                 '================================================================
                 Select Case licinfo.LicenseType
 
-                    Case LicensedUnder.Qdoc_Machine
+                    Case LicenseType.MACHINE
                         Return GetMachineLicUsedCount(licinfo)
 
-                    Case LicensedUnder.Page_User, LicensedUnder.Site_License
+                    Case LicenseType.USER, LicenseType.USER_NO_DUPS
                         Return GetActiveUserCount()
 
-                    Case LicensedUnder.Floating
+                    Case LicenseType.CONCURR_SEMAPHORES
                         Return GetFloatLicUsedCount(licinfo)
 
-                    Case LicensedUnder.IXVIZO_Floating
+                    Case LicenseType.CONCURR_DATABASE
 
                         Return GetDBLicUsedCount(licinfo)
 
