@@ -41,9 +41,9 @@ Namespace Security
 
       scb = New SqlClient.SqlConnectionStringBuilder()
       scb.DataSource = svr
-      scb.InitialCatalog = "dtimaster"
+      scb.InitialCatalog = "DRARITECMaster"
       scb.UserID = "sensei"
-      ' Connects as login sensei to dtimaster with the password from the license file.
+      ' Connects as login sensei to DRARITECMaster with the password from the license file.
       scb.Password = lfPw
 
       connstr = scb.ConnectionString
@@ -140,7 +140,7 @@ Namespace Security
 
       scb = New SqlClient.SqlConnectionStringBuilder()
       scb.DataSource = svr
-      scb.InitialCatalog = "dtimaster"
+      scb.InitialCatalog = "DRARITECMaster"
       scb.UserID = "sensei"
       scb.Password = lfPw
 
