@@ -389,10 +389,10 @@ Namespace Security
 			Dim files As New List(Of FileInfo)
       ' interate thru the folders in the selvavo folder
       Dim locations As New List(Of String)
-      Dim primaryPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Selvavo"
+      Dim primaryPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) & "\Selvavo"
       ' Under Windows file virtualization, writes to ProgramData from a non-elevated process can
       ' be redirected to this folder, so it is searched as well.
-      Dim secondaryPath As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\VirtualStore\ProgramData\Selvavo"
+      Dim secondaryPath As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) & "\VirtualStore\ProgramData\Selvavo"
 
       locations.Add(primaryPath)
 
