@@ -687,7 +687,6 @@ Namespace Licensing
                     'If SVR cell is DBNull or empty then the licensed server name is left unset,
                     'else it is decrypted and checked against the queried server name
                     If IsDBNull(dr("SVR")) Or String.IsNullOrEmpty(dr("svr").ToString()) Then
-                        reginfo.AppVersion = ""
                     Else
                         ' Compared with QueriedSrvrName in AcquireLicense, ignoring case.
                         reginfo.LicensedServerName = DecryptData(dr("SVR"))

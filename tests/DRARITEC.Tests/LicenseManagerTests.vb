@@ -45,11 +45,13 @@ Public Class LicenseManagerTests
     <Fact>
     Public Sub ShippedRowIsUnregistered()
         SqlStandIn.CreateDatabases()
+        SqlStandIn.Run("DRARITECMaster", "UPDATE Settings SET appversion = '9' WHERE ID = 1")
         Dim manager As OTLicenseManager = NewOT()
         Assert.False(manager.IsLicensed())
         Dim reginfo As DBRegistrationInfo = manager.GetRegistrationInfo()
         Assert.Equal(1, reginfo.ID)
         Assert.Equal("OT", reginfo.AppName)
+        Assert.Equal("9", reginfo.AppVersion)
         Assert.Equal(CType(0, LicenseType), reginfo.LicenseType)
         Assert.Equal(0, reginfo.LicenseAmount)
         Assert.Equal(0, reginfo.TrialRemainingUses)
