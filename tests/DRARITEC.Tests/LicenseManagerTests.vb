@@ -98,15 +98,22 @@ Public Class LicenseManagerTests
         Assert.Equal("", New QDSLicenseManager("user", SqlStandIn.AppDb, SqlStandIn.Server, SqlStandIn.AppPassword).GetSemaphorePath())
     End Sub
 
+    ''' <summary>
+    ''' Calls a manager's Protected user rule (GetActiveUserCount, IsUserActive), as AcquireLicense does.
+    ''' </summary>
+    Private Shared Function Rule(ByVal manager As LicenseManager, ByVal name As String, ByVal ParamArray args As Object()) As Object
+        Return GetType(LicenseManager).GetMethod(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(manager, args)
+    End Function
+
     <Fact>
     Public Sub OTCountsAndAcceptsActiveUsers()
         SqlStandIn.CreateDatabases()
         SqlStandIn.Run(SqlStandIn.AppDb, "INSERT INTO users VALUES ('a', 1), ('b', 0), ('c', 1)")
-        Dim manager As New OTUsers()
-        Assert.Equal(2, manager.ActiveUserCount())
-        Assert.True(manager.UserActive("a"))
-        Assert.False(manager.UserActive("b"))
-        Assert.False(manager.UserActive("nobody"))
+        Dim manager As OTLicenseManager = NewOT()
+        Assert.Equal(2, Rule(manager, "GetActiveUserCount"))
+        Assert.True(Rule(manager, "IsUserActive", "a"))
+        Assert.False(Rule(manager, "IsUserActive", "b"))
+        Assert.False(Rule(manager, "IsUserActive", "nobody"))
     End Sub
 
     <Theory>
@@ -117,62 +124,19 @@ Public Class LicenseManagerTests
         ' a: archive 0; b: archived; c: no provider_info row; d: archive NULL
         SqlStandIn.Run(SqlStandIn.AppDb, "INSERT INTO provider_info VALUES ('a', 0), ('b', 1), ('d', NULL)",
                        "INSERT INTO passwords VALUES ('a'), ('b'), ('c'), ('d')")
-        Dim manager As IUsers = If(app = "QDE", CType(New QDEUsers(), IUsers), New QDSUsers())
-        Assert.Equal(1, manager.ActiveUserCount())
-        Assert.True(manager.UserActive("a"))
-        Assert.False(manager.UserActive("b"))
-        Assert.True(manager.UserActive("c"))
-        Assert.True(manager.UserActive("d"))
-        Assert.False(manager.UserActive(Nothing))
+        Dim manager As LicenseManager
+        If app = "QDE" Then
+            manager = New QDELicenseManager("user", SqlStandIn.AppDb, SqlStandIn.Server, SqlStandIn.AppPassword)
+        Else
+            manager = New QDSLicenseManager("user", SqlStandIn.AppDb, SqlStandIn.Server, SqlStandIn.AppPassword)
+        End If
+        Assert.Equal(1, Rule(manager, "GetActiveUserCount"))
+        Assert.True(Rule(manager, "IsUserActive", "a"))
+        Assert.False(Rule(manager, "IsUserActive", "b"))
+        Assert.True(Rule(manager, "IsUserActive", "c"))
+        Assert.True(Rule(manager, "IsUserActive", "d"))
+        Assert.False(Rule(manager, "IsUserActive", New Object() {Nothing}))
     End Sub
-
-    ' The managers' user rules are Protected; these subclasses reach them as AcquireLicense does.
-    Private Interface IUsers
-        Function ActiveUserCount() As Integer
-        Function UserActive(ByVal id As String) As Boolean
-    End Interface
-
-    Private Class OTUsers
-        Inherits OTLicenseManager
-        Implements IUsers
-        Public Sub New()
-            MyBase.New("user", SqlStandIn.AppDb, SqlStandIn.Server, SqlStandIn.AppPassword)
-        End Sub
-        Public Function ActiveUserCount() As Integer Implements IUsers.ActiveUserCount
-            Return GetActiveUserCount()
-        End Function
-        Public Function UserActive(ByVal id As String) As Boolean Implements IUsers.UserActive
-            Return IsUserActive(id)
-        End Function
-    End Class
-
-    Private Class QDEUsers
-        Inherits QDELicenseManager
-        Implements IUsers
-        Public Sub New()
-            MyBase.New("user", SqlStandIn.AppDb, SqlStandIn.Server, SqlStandIn.AppPassword)
-        End Sub
-        Public Function ActiveUserCount() As Integer Implements IUsers.ActiveUserCount
-            Return GetActiveUserCount()
-        End Function
-        Public Function UserActive(ByVal id As String) As Boolean Implements IUsers.UserActive
-            Return IsUserActive(id)
-        End Function
-    End Class
-
-    Private Class QDSUsers
-        Inherits QDSLicenseManager
-        Implements IUsers
-        Public Sub New()
-            MyBase.New("user", SqlStandIn.AppDb, SqlStandIn.Server, SqlStandIn.AppPassword)
-        End Sub
-        Public Function ActiveUserCount() As Integer Implements IUsers.ActiveUserCount
-            Return GetActiveUserCount()
-        End Function
-        Public Function UserActive(ByVal id As String) As Boolean Implements IUsers.UserActive
-            Return IsUserActive(id)
-        End Function
-    End Class
 
     Public Sub Dispose() Implements IDisposable.Dispose
         SqlStandIn.DropDatabases()
