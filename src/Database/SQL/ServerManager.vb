@@ -832,7 +832,7 @@ Public Class ServerManager
 
         Select Case colDataType
             ' Precision 10 with scale 2 holds values up to 99,999,999.99.
-            Case "System.Decimal" : retType = DataType.Decimal(10, 2)
+            Case "System.Decimal" : retType = DataType.Decimal(2, 10)
             Case "System.String"
                 ' A length over 8000 exceeds what a sized varchar allows, so the column becomes
                 ' varchar(max) by setting MaximumLength to -1. For example, MaxLength 10000 gives
