@@ -1,11 +1,12 @@
 ' Stand-in for SQL Server: one client connection. Message layouts follow [MS-TDS] (TDS 7.4):
 ' PRELOGIN (encryption not supported), LOGIN7, SQL batches, RPC sp_executesql with int, bit and
-' (n)varchar parameters, and replies of COLMETADATA/ROW (integers as int, the rest as
+' (n)varchar parameters, and replies of COLMETADATA/ROW (bit, int, bigint, datetime, the rest as
 ' nvarchar(max)), DONE counts, ERROR and ENVCHANGE tokens. A login is a MariaDB account, checked by
-' opening a MariaDB connection as it; the statements run on that connection as written, but for
-' CREATE LOGIN (a MariaDB account), CREATE USER ... FOR LOGIN (accepted) and Master..Sysprocesses
-' (this stand-in's own live sessions).
-Public Class TdsSession
+' opening a MariaDB connection as it; the statements run on that connection as written (bracketed
+' names in backticks), but for CREATE LOGIN (a MariaDB account), CREATE USER ... FOR LOGIN
+' (accepted), Master..Sysprocesses (this stand-in's own live sessions, LEN as CHAR_LENGTH) and the
+' statements SMO sends of its own (SmoShapes.vb). Each statement is logged to the console.
+Partial Public Class TdsSession
 
     ' Packet types and status bits
     Private Const SQL_BATCH As Byte = 1, RPC As Byte = 3, REPLY As Byte = 4, ATTENTION As Byte = 6
@@ -31,6 +32,8 @@ Public Class TdsSession
     Private _loginDatabase As String
     Private _hostName As String
     Private _programName As String
+    Private _user As String
+    Private _password As String
 
     Public Sub New(ByVal client As TcpClient, ByVal mariaDbSocket As String)
         _client = client
@@ -130,13 +133,15 @@ Public Class TdsSession
         _hostName = LoginField(message, 36)
         Dim user As String = LoginField(message, 40)
         _programName = LoginField(message, 48)
+        _user = user
+        _password = LoginPassword(message)
         _loginDatabase = LoginField(message, 68)
         If _loginDatabase = "" Then _loginDatabase = "master"
         Dim reply As New Tokens
         Try
             Dim settings As New MySqlConnectionStringBuilder With {
                 .Server = _mariaDbSocket, .ConnectionProtocol = MySqlConnectionProtocol.UnixSocket,
-                .UserID = user, .Password = LoginPassword(message), .Database = _loginDatabase,
+                .UserID = user, .Password = _password, .Database = _loginDatabase,
                 .AllowUserVariables = True, .TreatTinyAsBoolean = False, .Pooling = False}
             _mariaDb = New MySqlConnection(settings.ConnectionString)
             _mariaDb.Open()
@@ -267,8 +272,13 @@ Public Class TdsSession
         Dim reply As New Tokens
         Dim statementDone As Byte = If(isRpc, DONEINPROC, DONE)
         Dim status As UShort = 0
+        Console.WriteLine("[" & _spid & "] " & sql & String.Concat(parameters.Select(Function(p) " " & p.Key & "=" & Convert.ToString(p.Value))))
         Try
-            Using command As MySqlCommand = Translate(sql, parameters)
+            Dim answer As List(Of DataTable) = SmoAnswer(sql, parameters)
+            For Each table In If(answer, New List(Of DataTable))
+                reply.Done(statementDone, DONE_MORE Or DONE_COUNT, SELECT_COMMAND, WriteRows(reply, table.CreateDataReader()))
+            Next
+            Using command As MySqlCommand = If(answer Is Nothing, Translate(sql, parameters), Nothing)
                 If command IsNot Nothing Then
                     Using reader As MySqlDataReader = command.ExecuteReader()
                         Dim counted As Integer = 0
@@ -304,8 +314,9 @@ Public Class TdsSession
     End Function
 
     ''' <summary>
-    ''' The MariaDB command for a statement: as written, with its parameters, but for the three
-    ''' T-SQL forms that MariaDB lacks. Nothing for a statement that is only accepted.
+    ''' The MariaDB command for a statement: as written, with its parameters and its bracketed names
+    ''' in backticks, but for the three T-SQL forms that MariaDB lacks. Nothing for a statement
+    ''' that is only accepted.
     ''' </summary>
     Private Function Translate(ByVal sql As String, ByVal parameters As List(Of KeyValuePair(Of String, Object))) As MySqlCommand
         If Regex.IsMatch(sql, "^\s*CREATE\s+USER\s+\[?\w+\]?\s+FOR\s+LOGIN\s+\[?\w+\]?\s*;?\s*$", RegexOptions.IgnoreCase) Then Return Nothing
@@ -317,10 +328,13 @@ Public Class TdsSession
             command.Parameters.AddWithValue("@password", login.Groups(2).Value.Replace("''", "'"))
             Return command
         End If
+        sql = Backticks(sql)
+        command.CommandText = sql
         For Each parameter In parameters
             command.Parameters.AddWithValue(parameter.Key, parameter.Value)
         Next
         If Regex.IsMatch(sql, "master\.\.sysprocesses", RegexOptions.IgnoreCase) Then
+            sql = Regex.Replace(sql, "\bLEN\(", "CHAR_LENGTH(", RegexOptions.IgnoreCase)
             Dim rows As New List(Of String)
             SyncLock LiveSessions
                 For Each session In LiveSessions
@@ -339,10 +353,17 @@ Public Class TdsSession
     End Function
 
     ''' <summary>
+    ''' Bracketed names become MariaDB's backticks, but inside string literals.
+    ''' </summary>
+    Private Shared Function Backticks(ByVal sql As String) As String
+        Return Regex.Replace(sql, "'(?:[^']|'')*'|\[([^\]]*)\]", Function(m) If(m.Groups(1).Success, "`" & m.Groups(1).Value & "`", m.Value))
+    End Function
+
+    ''' <summary>
     ''' COLMETADATA and a ROW per row; returns the number of rows.
     ''' </summary>
-    Private Shared Function WriteRows(ByVal reply As Tokens, ByVal reader As MySqlDataReader) As Integer
-        Dim sizes(reader.FieldCount - 1) As Byte ' 1 bit, 4 int, 8 bigint, 0 nvarchar(max)
+    Private Shared Function WriteRows(ByVal reply As Tokens, ByVal reader As Common.DbDataReader) As Integer
+        Dim sizes(reader.FieldCount - 1) As Byte ' 1 bit, 4 int, 8 bigint, 9 datetime, 0 nvarchar(max)
         reply.Write(CByte(&H81))
         reply.Write(CUShort(reader.FieldCount))
         For i As Integer = 0 To reader.FieldCount - 1
@@ -355,14 +376,16 @@ Public Class TdsSession
                 sizes(i) = 8
             ElseIf type Is GetType(Integer) OrElse type Is GetType(Short) OrElse type Is GetType(UShort) OrElse type Is GetType(SByte) OrElse type Is GetType(Byte) Then
                 sizes(i) = 4
+            ElseIf type Is GetType(Date) Then
+                sizes(i) = 9
             End If
             If sizes(i) = 0 Then
                 reply.Write(CByte(&HE7))
                 reply.Write(UShort.MaxValue)
                 reply.Write(Collation)
             Else
-                reply.Write(If(sizes(i) = 1, CByte(&H68), CByte(&H26)))
-                reply.Write(sizes(i))
+                reply.Write(If(sizes(i) = 1, CByte(&H68), If(sizes(i) = 9, CByte(&H6F), CByte(&H26))))
+                reply.Write(Math.Min(sizes(i), CByte(8)))
             End If
             reply.BVarChar(reader.GetName(i))
         Next
@@ -384,10 +407,14 @@ Public Class TdsSession
                 ElseIf value Is DBNull.Value Then
                     reply.Write(CByte(0))
                 Else
-                    reply.Write(sizes(i))
+                    reply.Write(Math.Min(sizes(i), CByte(8)))
                     Select Case sizes(i)
                         Case 1 : reply.Write(Convert.ToBoolean(value))
                         Case 4 : reply.Write(Convert.ToInt32(value))
+                        Case 9 ' days since 1900 and three-hundredths of a second since midnight
+                            Dim time As Date = CDate(value)
+                            reply.Write(CInt((time.Date - New Date(1900, 1, 1)).TotalDays))
+                            reply.Write(CUInt(Math.Round(time.TimeOfDay.TotalMilliseconds * 0.3)))
                         Case Else : reply.Write(Convert.ToInt64(value))
                     End Select
                 End If
