@@ -5,7 +5,8 @@
 ' MariaDB as written (see Translate).
 Partial Public Class TdsSession
 
-    Private Const Version As String = "15.0.2000", ServerCollation As String = "SQL_Latin1_General_CP1_CI_AS"
+    Private Const Version As String = "15.0.2000", ProductVersion As String = Version & ".0", ServerCollation As String = "SQL_Latin1_General_CP1_CI_AS"
+    Private Const Edition As String = "Developer Edition (64-bit)", EditionId As Long = -2117995310, EngineEdition As Integer = 3
     ' MariaDB's own schemata, which are no databases of SQL Server's
     Private Const MariaDbSchemas As String = "('information_schema', 'performance_schema', 'mysql', 'sys')"
     ' The collation's locale (US English) and comparison style (case, kana and width ignored)
@@ -211,8 +212,14 @@ Partial Public Class TdsSession
     ''' has_dbaccess: whether the login may use the database, which MariaDB shows it only then.
     ''' </summary>
     Private Function HasDbAccess(ByVal database As String) As List(Of DataTable)
-        Dim visible As Boolean = Query("SELECT 1 FROM information_schema.SCHEMATA WHERE SCHEMA_NAME = @p0", database).Count > 0
-        Return New List(Of DataTable) From {Row("has_dbaccess", If(visible, "true", "false"))}
+        Return New List(Of DataTable) From {Row("has_dbaccess", If(IsVisible(database), "true", "false"))}
+    End Function
+
+    ''' <summary>
+    ''' Whether MariaDB shows this login the database: it exists, and the login has rights in it.
+    ''' </summary>
+    Private Function IsVisible(ByVal database As String) As Boolean
+        Return Query("SELECT 1 FROM information_schema.SCHEMATA WHERE SCHEMA_NAME = @p0", database).Count > 0
     End Function
 
     ''' <summary>
@@ -359,9 +366,8 @@ Partial Public Class TdsSession
     ''' </summary>
     Private Function Backup(ByVal database As String, ByVal file As String) As List(Of DataTable)
         Dim dump As String = RunClient("mariadb-dump", "", "--single-transaction", "--skip-comments", database)
-        Dim dataFolder As String = CStr(Query("SELECT @@datadir AS folder")(0)("folder"))
         IO.File.WriteAllText(Path.Combine(BackupFolder, file),
-            String.Format("-- file{0}D{0}{1}{0}{2}{3}{4}-- file{0}L{0}{1}_log{0}{2}ib_logfile0{4}{5}", vbTab, database, dataFolder, database.ToLowerInvariant(), vbLf, dump))
+            String.Format("-- file{0}D{0}{1}{0}{2}/{3}{4}-- file{0}L{0}{1}_log{0}{2}/ib_logfile0{4}{5}", vbTab, database, DataFolder(), database.ToLowerInvariant(), vbLf, dump))
         Return New List(Of DataTable)
     End Function
 
@@ -387,7 +393,7 @@ Partial Public Class TdsSession
     ''' </summary>
     Private Function Restore(ByVal database As String, ByVal file As String, ByVal replace As Boolean) As List(Of DataTable)
         Dim backupSql As String = IO.File.ReadAllText(Path.Combine(BackupFolder, file))
-        If Not replace AndAlso Query("SELECT 1 FROM information_schema.SCHEMATA WHERE SCHEMA_NAME = @p0", database).Count > 0 Then
+        If Not replace AndAlso IsVisible(database) Then
             Throw New InvalidOperationException("The backup set holds a backup of a database other than the existing '" & database & "' database. RESTORE DATABASE is terminating abnormally.")
         End If
         Using command As New MySqlCommand("DROP DATABASE IF EXISTS " & Quoted(database) & "; CREATE DATABASE " & Quoted(database), _mariaDb)
@@ -417,6 +423,13 @@ Partial Public Class TdsSession
     End Function
 
     ''' <summary>
+    ''' MariaDB's data folder, where SQL Server's master database files would be.
+    ''' </summary>
+    Private Function DataFolder() As String
+        Return CStr(Query("SELECT @@datadir AS folder")(0)("folder")).TrimEnd("/"c)
+    End Function
+
+    ''' <summary>
     ''' A name in MariaDB's backticks.
     ''' </summary>
     Private Shared Function Quoted(ByVal name As String) As String
@@ -438,12 +451,12 @@ Partial Public Class TdsSession
     ''' MariaDB's data folder as the master database's.
     ''' </summary>
     Private Function ServerInformation() As List(Of Dictionary(Of String, Object))
-        Dim dataFolder As String = CStr(Query("SELECT @@datadir AS folder")(0)("folder")).TrimEnd("/"c)
+        Dim folder As String = DataFolder()
         Return New List(Of Dictionary(Of String, Object)) From {New Dictionary(Of String, Object) From {
-            {"IsCaseSensitive", False}, {"MaxPrecision", 38}, {"ErrorLogPath", dataFolder}, {"PathSeparator", "/"}, {"IsFullTextInstalled", False},
-            {"MasterDBLogPath", dataFolder}, {"MasterDBPath", dataFolder}, {"VersionString", Version & ".0"}, {"Edition", "Developer Edition (64-bit)"},
-            {"EditionID", -2117995310L}, {"ProductLevel", "RTM"}, {"IsSingleUser", False}, {"EngineEdition", 3}, {"Collation", ServerCollation},
-            {"NetName", Environment.MachineName}, {"IsClustered", False}, {"ResourceVersionString", Version & ".0"}, {"ResourceLastUpdateDateTime", DBNull.Value},
+            {"IsCaseSensitive", False}, {"MaxPrecision", 38}, {"ErrorLogPath", folder}, {"PathSeparator", "/"}, {"IsFullTextInstalled", False},
+            {"MasterDBLogPath", folder}, {"MasterDBPath", folder}, {"VersionString", ProductVersion}, {"Edition", Edition},
+            {"EditionID", EditionId}, {"ProductLevel", "RTM"}, {"IsSingleUser", False}, {"EngineEdition", EngineEdition}, {"Collation", ServerCollation},
+            {"NetName", Environment.MachineName}, {"IsClustered", False}, {"ResourceVersionString", ProductVersion}, {"ResourceLastUpdateDateTime", DBNull.Value},
             {"CollationID", 872468488}, {"ComparisonStyle", CollationComparisonStyle}, {"SqlCharSet", 1}, {"SqlCharSetName", "iso_1"}, {"SqlSortOrder", 52},
             {"SqlSortOrderName", "nocase_iso"}, {"BuildClrVersionString", "v4.0.30319"}, {"ComputerNamePhysicalNetBIOS", Environment.MachineName}, {"IsPolyBaseInstalled", False}}}
     End Function
@@ -454,8 +467,8 @@ Partial Public Class TdsSession
     Private Function ServerFacts() As List(Of DataTable)
         Dim parts As String() = Version.Split("."c)
         Return New List(Of DataTable) From {
-            Row("DatabaseEngineType", 1, "Edition", "Developer Edition (64-bit)", "EditionID", -2117995310L,
-                "DatabaseEngineEdition", 3, "ProductVersion", Version & ".0", "MicrosoftVersion", CInt(parts(0)) << 24 Or CInt(parts(2)),
+            Row("DatabaseEngineType", 1, "Edition", Edition, "EditionID", EditionId,
+                "DatabaseEngineEdition", EngineEdition, "ProductVersion", ProductVersion, "MicrosoftVersion", CInt(parts(0)) << 24 Or CInt(parts(2)),
                 "IsFabricServer", 0, "Collation", ServerCollation),
             Row("host_platform", "Linux"),
             Row("ConnectionProtocol", "TCP")}
