@@ -58,13 +58,13 @@ Namespace Security
           cmd.Parameters.AddWithValue("@an", appName)
 
           'letting the value be nothing causes the cryptography class to error.
-          svrPw = cmd.ExecuteScalar.ToString
+          svrPw = Convert.ToString(cmd.ExecuteScalar)
 
         End Using
       End Using
 
-      ' A NULL column comes back as DBNull, whose ToString is empty, so a NULL value is caught
-      ' here.
+      ' No row comes back as Nothing and a NULL column as DBNull; both convert to empty, so
+      ' either is caught here.
       If String.IsNullOrEmpty(svrPw) Then
         Throw New Exception("value not set in datastore")
       End If
@@ -203,8 +203,8 @@ Namespace Security
 			Dim lfPw As String = ""
 			Dim keys = LfHelper.GetLfStrings(New LFH_SKGETVARCHAR() {LFH_SKGETVARCHAR.SK_VAR_UDEF_CHAR_8})
 
-      ' Unlike SenseiG, an empty value is not rejected here.
-      If keys.Length = 1 Then
+      ' As in SenseiG, an empty value is rejected.
+      If keys.Length = 1 AndAlso Not String.IsNullOrEmpty(keys(0)) Then
 
         lfPw = keys(0)
 
