@@ -235,11 +235,11 @@ Partial Public Class TdsSession
     End Function
 
     ''' <summary>
-    ''' SMO's CREATE TABLE in MariaDB: MariaDB has no schemas in a database, and (max) types are
-    ''' its long ones.
+    ''' SMO's CREATE TABLE in MariaDB: MariaDB has no schemas in a database, (max) types are its
+    ''' long ones, and SQL Server's tinyint (0 to 255) is its tinyint unsigned.
     ''' </summary>
     Private Function CreateTable(ByVal definition As String) As List(Of DataTable)
-        definition = Regex.Replace(definition, "^(\s*\[[^\]]+\]\s+)\[(\w+)\](\((?:max|[\d, ]+)\))?", Function(c) c.Groups(1).Value & If(c.Groups(3).Value <> "(max)", c.Groups(2).Value & c.Groups(3).Value, If(c.Groups(2).Value.EndsWith("binary"), "longblob", "longtext")), RegexOptions.Multiline)
+        definition = Regex.Replace(definition, "^(\s*\[[^\]]+\]\s+)\[(\w+)\](\((?:max|[\d, ]+)\))?", Function(c) c.Groups(1).Value & If(c.Groups(3).Value <> "(max)", c.Groups(2).Value & c.Groups(3).Value & If(c.Groups(2).Value = "tinyint", " unsigned", ""), If(c.Groups(2).Value.EndsWith("binary"), "longblob", "longtext")), RegexOptions.Multiline)
         Using command As New MySqlCommand("CREATE TABLE " & Backticks(definition), _mariaDb)
             command.ExecuteNonQuery()
         End Using

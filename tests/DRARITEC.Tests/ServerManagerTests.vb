@@ -117,11 +117,13 @@ Public Class ServerManagerTests
             .Add("Made", GetType(Date))
             .Add("Done", GetType(Boolean))
             .Add("Ratio", GetType(Single))
+            .Add("Level", GetType(Byte))
+            .Add("Shift", GetType(SByte))
         End With
         Manager.CreateDatabaseTable(Db, "Orders", columns)
-        Assert.Equal({"Code", "Notes", "Amount", "Made", "Done", "Ratio"}, Manager.GetDatabaseTableColumns(Db, "Orders"))
-        Manager.ExecuteNonQuery("INSERT INTO Orders (Code, Notes, Amount) VALUES ('a', '" & New String("n"c, 9000) & "', 12345.675)", Db)
-        Assert.Equal({"9000|12345.68"}, Column("SELECT CONCAT(CHAR_LENGTH(Notes), '|', Amount) FROM Orders", Db))
+        Assert.Equal({"Code", "Notes", "Amount", "Made", "Done", "Ratio", "Level", "Shift"}, Manager.GetDatabaseTableColumns(Db, "Orders"))
+        Manager.ExecuteNonQuery("INSERT INTO Orders (Code, Notes, Amount, Level, Shift) VALUES ('a', '" & New String("n"c, 9000) & "', 12345.675, 200, -5)", Db)
+        Assert.Equal({"9000|12345.68|200|-5"}, Column("SELECT CONCAT(CHAR_LENGTH(Notes), '|', Amount, '|', Level, '|', Shift) FROM Orders", Db))
         Assert.ThrowsAny(Of Exception)(Sub() Manager.ExecuteNonQuery("INSERT INTO Orders (Notes) VALUES ('no code')", Db))
     End Sub
 

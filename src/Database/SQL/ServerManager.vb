@@ -570,9 +570,9 @@ Public Class ServerManager
 
         ' The file is read before the existence check, so a missing or unreadable script file
         ' throws before any database is created.
-        Dim objReader As New StreamReader(fullDatabaseSchemaLocation)
-
-        databaseSchemaText = objReader.ReadToEnd()
+        Using objReader As New StreamReader(fullDatabaseSchemaLocation)
+            databaseSchemaText = objReader.ReadToEnd()
+        End Using
         db = srv.Databases.Item(databaseName)
 
         'Check if database already exists
@@ -597,9 +597,9 @@ Public Class ServerManager
         Dim defaultDataText As String
         Dim db As Microsoft.SqlServer.Management.Smo.Database
 
-        Dim objReader As New StreamReader(fullDefaultDataLocation)
-
-        defaultDataText = objReader.ReadToEnd()
+        Using objReader As New StreamReader(fullDefaultDataLocation)
+            defaultDataText = objReader.ReadToEnd()
+        End Using
         db = srv.Databases.Item(databaseName)
 
         'Check if database exists
@@ -751,9 +751,9 @@ Public Class ServerManager
         Dim scriptContent As String
         Dim db As Microsoft.SqlServer.Management.Smo.Database
 
-        Dim objReader As New StreamReader(sciptFileLocation)
-
-        scriptContent = objReader.ReadToEnd()
+        Using objReader As New StreamReader(sciptFileLocation)
+            scriptContent = objReader.ReadToEnd()
+        End Using
         db = srv.Databases.Item(databaseName)
 
         'Check if database exists
@@ -844,10 +844,10 @@ Public Class ServerManager
                     retType = DataType.VarChar(colLength)
                 End If
             Case "System.Int32" : retType = DataType.Int
-            Case "System.Byte" : retType = DataType.Bit
+            Case "System.Byte" : retType = DataType.TinyInt
             Case "System.DateTime" : retType = DataType.DateTime
             Case "System.Boolean" : retType = DataType.Int
-            Case "System.SByte" : retType = DataType.Bit
+            Case "System.SByte" : retType = DataType.SmallInt
             Case "System.UInt32" : retType = DataType.Int
             Case "System.Single" : retType = DataType.Real
         End Select
