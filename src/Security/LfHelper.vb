@@ -429,15 +429,14 @@ Namespace Security
 
 		Public Sub Lock()
 			CheckClosed()
-			' The library returns 1 on success, the same code as PP_SUCCESS.
-			If _lfile.LFLock() <> 1 Then
+			If _lfile.LFLock() <> PP_SUCCESS Then
         Throw New Exception("Failed to lock LF file: " + _lfPath)
       End If
 		End Sub
 
 		Public Sub Unlock()
 			CheckClosed()
-			If _lfile.LFUnlock() <> 1 Then
+			If _lfile.LFUnlock() <> PP_SUCCESS Then
         Throw New Exception("Failed to unlock LF file: " + _lfPath)
       End If
     End Sub
