@@ -2,7 +2,7 @@ Namespace Security
 	Public Class Sensei
 
 		Public Shared Function SenseiG(ByVal svr As String, ByVal appName As String) As String
-      Dim lfPath As String = ""
+      Dim cryptKey As String = ""
       Dim svrPw As String = ""
       Dim lfPw As String = ""
 			Dim scb As SqlClient.SqlConnectionStringBuilder
@@ -27,10 +27,10 @@ Namespace Security
         Throw New Exception("Failed to read LF file")
       End If
 
-      lfPath = conparams(0)
+      cryptKey = conparams(0)
       lfPw = conparams(1)
 
-      If String.IsNullOrEmpty(lfPath) Or String.IsNullOrEmpty(lfPw) Then
+      If String.IsNullOrEmpty(cryptKey) Or String.IsNullOrEmpty(lfPw) Then
         Throw New Exception("LF fields not set")
       End If
 
@@ -73,7 +73,7 @@ Namespace Security
       '-------------------------------------------
       ' Decrypt pw from datastore
       '-------------------------------------------
-      svrPw = Cryptography.CryptHandler.Decrypt(svrPw, lfPath)
+      svrPw = Cryptography.CryptHandler.Decrypt(svrPw, cryptKey)
 
       Dim d As New Dictionary(Of LFH_SKGETVARCHAR, String)
 
@@ -99,7 +99,7 @@ Namespace Security
 		End Function
 
 		Public Shared Sub SenseiS(ByVal svr As String, ByVal appName As String, ByVal value As String)
-      Dim lfPath As String = ""
+      Dim cryptKey As String = ""
       Dim lfPw As String = ""
 			Dim scb As SqlClient.SqlConnectionStringBuilder
       Dim connstr As String
@@ -122,17 +122,17 @@ Namespace Security
 
       ' The same two fields as SenseiG, so a value encrypted here with this key can be decrypted
       ' there.
-      lfPath = conparams(0)
+      cryptKey = conparams(0)
       lfPw = conparams(1)
 
-      If String.IsNullOrEmpty(lfPath) Or String.IsNullOrEmpty(lfPw) Then
+      If String.IsNullOrEmpty(cryptKey) Or String.IsNullOrEmpty(lfPw) Then
         Throw New Exception("LF fields not set")
       End If
 
       '-------------------------------------------
       ' Encrypt value
       '-------------------------------------------
-      value = Cryptography.CryptHandler.Encrypt(value, lfPath)
+      value = Cryptography.CryptHandler.Encrypt(value, cryptKey)
 
       '-------------------------------------------
       ' Write to datastore
