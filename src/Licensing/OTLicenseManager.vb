@@ -29,7 +29,7 @@ Namespace Licensing
             mSQLUserID = "OTMaster"
             ' Without a supplied password, it is read from the LF strings. Anything other than
             ' exactly one value throws, so the object is never built without one.
-            Dim retData() As SKGETVARCHAR = {CType(11, SKGETVARCHAR)}
+            Dim retData() As SKGETVARCHAR = {SKGETVARCHAR.SK_VAR_UDEF_CHAR_2}
             Dim data As String() = DRARITEC.Security.LfHelper.GetLfStrings(retData)
             If data.Length = 1 Then
                 mSQLPassword = data(0)

@@ -3,6 +3,7 @@
 
 Public Enum SKGETVARCHAR
     SK_VAR_UDEF_CHAR_1 = 10
+    SK_VAR_UDEF_CHAR_2 = 11
     SK_VAR_UDEF_CHAR_3 = 12
     SK_VAR_UDEF_CHAR_8 = 17
 End Enum
